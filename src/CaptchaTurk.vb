@@ -184,10 +184,10 @@ Imports System.ComponentModel
         Dim s_Filepath As String
         s_Filepath = Current.Request.MapPath("~")
         s_Filepath = Current.Server.MapPath(Current.Request.ApplicationPath)
-        s_Filepath = s_Filepath & "\images\capt\"
+        s_Filepath = s_Filepath & "/images/capt/"
 
         'resim nesnes oluturuldu.
-        Dim img As Bitmap = New Bitmap(imgWidth, imgHeight, PixelFormat.Format16bppRgb555)
+        Dim img As Bitmap = New Bitmap(imgWidth, imgHeight, PixelFormat.Format24bppRgb)
 
         'Grafik nesnesi olutrulan resim zerinde tannyor.
         Dim font As Font = New Font("Arial", 14)
@@ -255,7 +255,7 @@ Imports System.ComponentModel
         Dim s_Filepath As String
         s_Filepath = Current.Request.MapPath("~")
         s_Filepath = Current.Server.MapPath(Current.Request.ApplicationPath)
-        s_Filepath = s_Filepath & "\App_Data\Kelimeler.txt"
+        s_Filepath = s_Filepath & "/App_Data/Kelimeler.txt"
         Dim LineCount As Integer = 0
         Dim readcount As Integer = 0
         Dim _result As String = String.Empty
