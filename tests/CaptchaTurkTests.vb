@@ -1,0 +1,84 @@
+' The control's jobs, through the example page as a browser would use it.
+Public Class CaptchaTurkTests
+    Implements IClassFixture(Of SiteFixture)
+
+    Private Client As HttpClient
+
+    Public Sub New(ByVal site As SiteFixture)
+        Client = New HttpClient() With {.BaseAddress = New Uri(site.Url)}
+    End Sub
+
+    Private Function GetText(ByVal url As String) As String
+        Dim response = Client.GetAsync(url).Result
+        response.EnsureSuccessStatusCode()
+        Return response.Content.ReadAsStringAsync().Result
+    End Function
+
+    Private Function Picture() As Byte()
+        Dim response = Client.GetAsync("images/capt/ChaptchaTurk.gif").Result
+        response.EnsureSuccessStatusCode()
+        Return response.Content.ReadAsByteArrayAsync().Result
+    End Function
+
+    ' Posts the page's form back, with its hidden fields and the given name/value pairs.
+    Private Function Post(ByVal page As String, ByVal ParamArray fields() As String) As String
+        Dim form = Regex.Matches(page, "name=""(__\w+)"" id=""\w+"" value=""([^""]*)""").ToDictionary(Function(m) m.Groups(1).Value, Function(m) m.Groups(2).Value)
+        For i = 0 To fields.Length - 1 Step 2
+            form(fields(i)) = fields(i + 1)
+        Next
+        Dim response = Client.PostAsync("Default.aspx", New FormUrlEncodedContent(form)).Result
+        response.EnsureSuccessStatusCode()
+        Return response.Content.ReadAsStringAsync().Result
+    End Function
+
+    Private Function Check(ByVal page As String, ByVal answer As String) As String
+        Return Regex.Match(Post(page, "Captcha1$txtCaptchaTurk", answer, "btnCheck", "Kontrol et"), "<span id=""lblResult"">(\w*)</span>").Groups(1).Value
+    End Function
+
+    <Fact>
+    Public Sub ShowsPictureAnswerBoxRefreshButtonAndLink()
+        Dim page = GetText("/")
+        Assert.Matches("<img id=""Captcha1_imgCaptchaTurk"" src=""images/capt/ChaptchaTurk.gif\?dumid=\d{4}"" style=""height:40px;width:250px;""", page)
+        Assert.Contains("name=""Captcha1$txtCaptchaTurk"" id=""Captcha1_txtCaptchaTurk"" class=""captcha-input""", page)
+        Assert.Contains("value=""Yenile"" id=""Captcha1_btnCaptchaTurk"" class=""captcha-refresh""", page)
+        Assert.Matches("<a id=""Captcha1_hypTorvonix"" [^>]*>CaptchaTurk</a>", page)
+    End Sub
+
+    <Fact>
+    Public Sub FirstLoadDrawsA250By40Gif()
+        GetText("/")
+        Dim gif = Picture()
+        Assert.Equal("GIF", Text.Encoding.ASCII.GetString(gif, 0, 3))
+        Assert.Equal(250, BitConverter.ToUInt16(gif, 6))
+        Assert.Equal(40, BitConverter.ToUInt16(gif, 8))
+    End Sub
+
+    <Fact>
+    Public Sub RightAnswerVerifiesAndDrawsANewPicture()
+        Dim page = GetText("/")
+        Dim before = Picture()
+        Assert.Equal("True", Check(page, " " & SiteFixture.Word & " "))
+        Assert.NotEqual(before, Picture())
+    End Sub
+
+    <Fact>
+    Public Sub WrongOrEmptyAnswerFails()
+        Assert.Equal("False", Check(GetText("/"), "yanlis"))
+        Assert.Equal("False", Check(GetText("/"), ""))
+    End Sub
+
+    <Fact>
+    Public Sub CheckWithNoWordInTheSessionFails()
+        Dim page = GetText("/")
+        Client = New HttpClient(New HttpClientHandler() With {.UseCookies = False}) With {.BaseAddress = Client.BaseAddress}
+        Assert.Equal("False", Check(page, SiteFixture.Word))
+    End Sub
+
+    <Fact>
+    Public Sub RefreshButtonDrawsANewPicture()
+        Dim page = GetText("/")
+        Dim before = Picture()
+        Post(page, "Captcha1$btnCaptchaTurk", "Yenile")
+        Assert.NotEqual(before, Picture())
+    End Sub
+End Class
