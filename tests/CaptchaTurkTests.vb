@@ -8,16 +8,16 @@ Public Class CaptchaTurkTests
         Client = New HttpClient() With {.BaseAddress = New Uri(site.Url)}
     End Sub
 
+    Private Shared Function Content(ByVal response As Task(Of HttpResponseMessage)) As HttpContent
+        Return response.Result.EnsureSuccessStatusCode().Content
+    End Function
+
     Private Function GetText(ByVal url As String) As String
-        Dim response = Client.GetAsync(url).Result
-        response.EnsureSuccessStatusCode()
-        Return response.Content.ReadAsStringAsync().Result
+        Return Content(Client.GetAsync(url)).ReadAsStringAsync().Result
     End Function
 
     Private Function Picture() As Byte()
-        Dim response = Client.GetAsync("images/capt/ChaptchaTurk.gif").Result
-        response.EnsureSuccessStatusCode()
-        Return response.Content.ReadAsByteArrayAsync().Result
+        Return Content(Client.GetAsync("images/capt/ChaptchaTurk.gif")).ReadAsByteArrayAsync().Result
     End Function
 
     ' Posts the page's form back, with its hidden fields and the given name/value pairs.
@@ -26,9 +26,7 @@ Public Class CaptchaTurkTests
         For i = 0 To fields.Length - 1 Step 2
             form(fields(i)) = fields(i + 1)
         Next
-        Dim response = Client.PostAsync("Default.aspx", New FormUrlEncodedContent(form)).Result
-        response.EnsureSuccessStatusCode()
-        Return response.Content.ReadAsStringAsync().Result
+        Return Content(Client.PostAsync("Default.aspx", New FormUrlEncodedContent(form))).ReadAsStringAsync().Result
     End Function
 
     Private Function Check(ByVal page As String, ByVal answer As String) As String
