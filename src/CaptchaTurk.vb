@@ -159,7 +159,7 @@ Imports System.ComponentModel
         img.EnableViewState = True
         img.Width = Unit.Pixel(imgWidth)
         img.Height = Unit.Pixel(imgHeight)
-        img.ImageUrl = "~/images/capt/" & _chaptchaFileName & "?dumid=" & rdm.Next(1001, 9999)
+        img.ImageUrl = "~/images/capt/" & Current.Session.SessionID & _chaptchaFileName & "?dumid=" & rdm.Next(1001, 9999)
 
 
         btn = New Button()
@@ -246,7 +246,7 @@ Imports System.ComponentModel
             gr.ResetTransform()
         Next
 
-        img.Save(s_Filepath & _chaptchaFileName, ImageFormat.Gif)
+        img.Save(s_Filepath & Current.Session.SessionID & _chaptchaFileName, ImageFormat.Gif)
         gr.Dispose()
         img.Dispose()
 

@@ -16,8 +16,9 @@ Public Class CaptchaTurkTests
         Return Content(Client.GetAsync(url)).ReadAsStringAsync().Result
     End Function
 
-    Private Function Picture() As Byte()
-        Return Content(Client.GetAsync("images/capt/ChaptchaTurk.gif")).ReadAsByteArrayAsync().Result
+    ' The picture that the page shows.
+    Private Function Picture(ByVal page As String) As Byte()
+        Return Content(Client.GetAsync(Regex.Match(page, "src=""(images/capt/[^""]+)""").Groups(1).Value)).ReadAsByteArrayAsync().Result
     End Function
 
     ' Posts the page's form back, with its hidden fields and the given name/value pairs.
@@ -36,7 +37,7 @@ Public Class CaptchaTurkTests
     <Fact>
     Public Sub ShowsPictureAnswerBoxRefreshButtonAndLink()
         Dim page = GetText("/")
-        Assert.Matches("<img id=""Captcha1_imgCaptchaTurk"" src=""images/capt/ChaptchaTurk.gif\?dumid=\d{4}"" style=""height:40px;width:250px;""", page)
+        Assert.Matches("<img id=""Captcha1_imgCaptchaTurk"" src=""images/capt/[0-9A-Za-z]+ChaptchaTurk.gif\?dumid=\d{4}"" style=""height:40px;width:250px;""", page)
         Assert.Contains("name=""Captcha1$txtCaptchaTurk"" id=""Captcha1_txtCaptchaTurk"" class=""captcha-input""", page)
         Assert.Contains("value=""Yenile"" id=""Captcha1_btnCaptchaTurk"" class=""captcha-refresh""", page)
         Assert.Matches("<a id=""Captcha1_hypTorvonix"" [^>]*>CaptchaTurk</a>", page)
@@ -44,8 +45,7 @@ Public Class CaptchaTurkTests
 
     <Fact>
     Public Sub FirstLoadDrawsA250By40Gif()
-        GetText("/")
-        Dim gif = Picture()
+        Dim gif = Picture(GetText("/"))
         Assert.Equal("GIF", Text.Encoding.ASCII.GetString(gif, 0, 3))
         Assert.Equal(250, BitConverter.ToUInt16(gif, 6))
         Assert.Equal(40, BitConverter.ToUInt16(gif, 8))
@@ -54,9 +54,9 @@ Public Class CaptchaTurkTests
     <Fact>
     Public Sub RightAnswerVerifiesAndDrawsANewPicture()
         Dim page = GetText("/")
-        Dim before = Picture()
+        Dim before = Picture(page)
         Assert.Equal("True", Check(page, " " & SiteFixture.Word & " "))
-        Assert.NotEqual(before, Picture())
+        Assert.NotEqual(before, Picture(page))
     End Sub
 
     <Fact>
@@ -75,8 +75,18 @@ Public Class CaptchaTurkTests
     <Fact>
     Public Sub RefreshButtonDrawsANewPicture()
         Dim page = GetText("/")
-        Dim before = Picture()
+        Dim before = Picture(page)
         Post(page, "Captcha1$btnCaptchaTurk", "Yenile")
-        Assert.NotEqual(before, Picture())
+        Assert.NotEqual(before, Picture(page))
+    End Sub
+
+    <Fact>
+    Public Sub AnotherVisitorLeavesThePictureAlone()
+        Dim page = GetText("/")
+        Dim before = Picture(page)
+        Using other As New HttpClient() With {.BaseAddress = Client.BaseAddress}
+            other.GetStringAsync("/").Wait()
+        End Using
+        Assert.Equal(before, Picture(page))
     End Sub
 End Class
