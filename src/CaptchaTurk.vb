@@ -273,16 +273,11 @@ Imports System.ComponentModel
 
         objReader = System.IO.File.OpenText(s_Filepath)
         'Satir deikeni .Next ile tretilen rastgele deerler atanyor.
-        RandomLine = NextRandom(1, LineCount)
+        RandomLine = NextRandom(1, LineCount + 1)
 
-        While objReader.ReadLine() IsNot Nothing
+        While readcount < RandomLine
             readcount = readcount + 1
-            If readcount = RandomLine Then
-                _result = objReader.ReadLine
-                Exit While
-            End If
-
-
+            _result = objReader.ReadLine
         End While
         objReader.Close()
         Return _result
