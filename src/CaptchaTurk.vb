@@ -228,6 +228,8 @@ Imports System.ComponentModel
             gr.FillEllipse(HatchBrsh, CoordinateX, CoordinateY, RandSlopeBase, MaxWdth)
         Next
 
+        Dim italicFont As Font = New Font("Arial Tr", 14, FontStyle.Italic)
+        Dim boldFont As Font = New Font("Tahoma Tr", 15, FontStyle.Bold)
         'Yazlmas iin karakterlerin donmas.
         For n = 0 To Len(_CaptchaText) - 1
 
@@ -240,15 +242,23 @@ Imports System.ComponentModel
             gr.Transform = matx
 
             'Karakterler yazorunun matrisin beynin aa ve  yukarsna gnderiliyor.
-            gr.DrawString(_CaptchaText(n), New Font("Arial Tr", 14, FontStyle.Italic), SystemBrushes.MenuText, CSng(imgWidth * (0.12 * n)), CSng(imgHeight * (0.4)))
+            gr.DrawString(_CaptchaText(n), italicFont, SystemBrushes.MenuText, CSng(imgWidth * (0.12 * n)), CSng(imgHeight * (0.4)))
             'x tarafndan yazlmakta olan karakterlerin yerlerine gre belirlenir.
-            gr.DrawString(_CaptchaText(n), New Font("Tahoma Tr", 15, FontStyle.Bold), SystemBrushes.MenuText, CSng(imgWidth * (0.121 * n)), CSng(imgHeight * (0.42)))
+            gr.DrawString(_CaptchaText(n), boldFont, SystemBrushes.MenuText, CSng(imgWidth * (0.121 * n)), CSng(imgHeight * (0.42)))
             gr.ResetTransform()
         Next
 
-        img.Save(s_Filepath & Current.Session.SessionID & _chaptchaFileName, ImageFormat.Gif)
-        gr.Dispose()
-        img.Dispose()
+        Try
+            img.Save(s_Filepath & Current.Session.SessionID & _chaptchaFileName, ImageFormat.Gif)
+        Finally
+            gr.Dispose()
+            img.Dispose()
+            font.Dispose()
+            HatchBrsh.Dispose()
+            matx.Dispose()
+            italicFont.Dispose()
+            boldFont.Dispose()
+        End Try
 
     End Sub
     Private Function getRandomCaptchaWord() As String
@@ -289,8 +299,9 @@ Imports System.ComponentModel
         If minValue = maxValue Then Return minValue
         Dim range As Long = CLng(maxValue) - CLng(minValue)
         Dim bytes(7) As Byte
-        Dim rng As New System.Security.Cryptography.RNGCryptoServiceProvider()
-        rng.GetBytes(bytes)
+        Using rng As New System.Security.Cryptography.RNGCryptoServiceProvider()
+            rng.GetBytes(bytes)
+        End Using
         Dim value As ULong = System.BitConverter.ToUInt64(bytes, 0)
         Return CInt(CLng(minValue) + CLng(value Mod CULng(range)))
     End Function
