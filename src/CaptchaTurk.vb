@@ -200,7 +200,7 @@ Imports System.ComponentModel
         Dim HatchBrsh As HatchBrush
         Dim rdm As Random = New Random
         Dim matx As Matrix = New Matrix()
-        Dim n As Integer, MaxWdth As Integer, RandSlopeBase As Integer
+        Dim n As Integer, EllipseHeight As Integer, EllipseWidth As Integer
         Dim CoordinateX As Integer, CoordinateY As Integer
         'Daha nceden yaplm olan resim silinip yenileniyor.
 
@@ -223,9 +223,9 @@ Imports System.ComponentModel
             'Basamak sayilarinin Integer blmleri deiiyor. Genilik deeri, yksekliin buyukluune eit olmayacak.
             CoordinateX = rdm.Next(2, imgWidth - 20)
             CoordinateY = rdm.Next(2, imgHeight - 20)
-            RandSlopeBase = rdm.Next(2, CInt(MaxDiam / 10))
-            MaxWdth = rdm.Next(5, CInt(MaxDiam / 12))
-            gr.FillEllipse(HatchBrsh, CoordinateX, CoordinateY, RandSlopeBase, MaxWdth)
+            EllipseWidth = rdm.Next(2, CInt(MaxDiam / 10))
+            EllipseHeight = rdm.Next(5, CInt(MaxDiam / 12))
+            gr.FillEllipse(HatchBrsh, CoordinateX, CoordinateY, EllipseWidth, EllipseHeight)
         Next
 
         Dim italicFont As Font = New Font("Arial Tr", 14, FontStyle.Italic)
