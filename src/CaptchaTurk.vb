@@ -182,15 +182,11 @@ Imports System.ComponentModel
     Private Sub CreateCaptchaWord()
 
         Dim s_Filepath As String
-        s_Filepath = Current.Request.MapPath("~")
         s_Filepath = Current.Server.MapPath(Current.Request.ApplicationPath)
         s_Filepath = s_Filepath & "/images/capt/"
 
         'resim nesnes oluturuldu.
         Dim img As Bitmap = New Bitmap(imgWidth, imgHeight, PixelFormat.Format24bppRgb)
-
-        'Grafik nesnesi olutrulan resim zerinde tannyor.
-        Dim font As Font = New Font("Arial", 14)
 
         'resim iin yazlar seiliyor.
 
@@ -253,7 +249,6 @@ Imports System.ComponentModel
         Finally
             gr.Dispose()
             img.Dispose()
-            font.Dispose()
             HatchBrsh.Dispose()
             matx.Dispose()
             italicFont.Dispose()
@@ -263,7 +258,6 @@ Imports System.ComponentModel
     End Sub
     Private Function getRandomCaptchaWord() As String
         Dim s_Filepath As String
-        s_Filepath = Current.Request.MapPath("~")
         s_Filepath = Current.Server.MapPath(Current.Request.ApplicationPath)
         s_Filepath = s_Filepath & "/App_Data/Kelimeler.txt"
         Dim LineCount As Integer = 0
