@@ -311,7 +311,7 @@ Imports System.ComponentModel
             _verify = False
         Else
             Dim st As String = stored.ToString.Trim
-            If st.Trim = txt.Text.Trim Then
+            If st = txt.Text.Trim Then
                 _verify = True
             Else
                 _verify = False
